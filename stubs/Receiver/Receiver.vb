@@ -34,11 +34,14 @@ Public Class Receiver
                     fields.Add(Field("major", Major))
                     fields.Add(Field("minor", Minor))
                 Case "/remote/processKey"
-                    Keys.Add(query("key"))
-                    If query("key") = "poweron" Then Mode = 0
-                    If query("key") = "poweroff" Then Mode = 1
-                    If query("key") = "power" Then Mode = 1 - Mode
-                    fields.Add(Field("key", Quote(query("key"))))
+                    Dim key As String = query("key")
+                    Keys.Add(key)
+                    Select Case key
+                        Case "poweron" : Mode = 0
+                        Case "poweroff" : Mode = 1
+                        Case "power" : Mode = 1 - Mode
+                    End Select
+                    fields.Add(Field("key", Quote(key)))
                 Case "/tv/getTuned"
                     fields = Tuned()
                 Case "/info/mode"
