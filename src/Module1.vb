@@ -229,6 +229,8 @@ ChanInputError:
 
                 strm.Close()
 
+            Else
+                req.GetResponse().Close()
             End If
 
         Next i
