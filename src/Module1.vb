@@ -415,7 +415,7 @@ GetRespError:
             strm.Close()
             ' Only one character after the first ": " is printed, for example "1" from "mode: 1".
             ' This assumes the mode is a single digit and the first key in the response.
-            Console.Write("" & Trim(Mid(response_str, (InStr(response_str, ": ") + 2), 1)))
+            Console.Write(Trim(Mid(response_str, (InStr(response_str, ": ") + 2), 1)))
 
         End If
 
