@@ -33,7 +33,7 @@ Module Module1
         For i = 1 To UBound(switch)
             ' Only the letter after the slash is checked, so "/chan 5" is read as /c. If a switch
             ' is repeated, the last value wins.
-            If InStr(switch(i), "/c") = "1" Then
+            If InStr(switch(i), "/c") = 1 Then
                 chan = Trim(Mid(switch(i), 3))
                 If IsNumeric(chan) = False Then
                     Console.Write(vbCrLf & "CHANNEL: " & chan & " is not valid, please check channel setting" & vbCrLf)
@@ -51,21 +51,21 @@ Module Module1
                 ' separator, which Change_Channel relies on. Because 505.0 becomes " 505", a
                 ' sub-channel of 0 cannot be requested.
                 chan = Str(Int(chan * 10) / 10)
-            ElseIf InStr(switch(i), "/g") = "1" Then
+            ElseIf InStr(switch(i), "/g") = 1 Then
                 ' The leading space makes Split put an empty element at index 0, which the loops
                 ' in Get_Responses and Send_Command skip.
                 fetch = " " & Trim(Mid(switch(i), 3))
-            ElseIf InStr(switch(i), "/i") = "1" Then
+            ElseIf InStr(switch(i), "/i") = 1 Then
                 comm_ip = Trim(Mid(switch(i), 3))
                 If IsValidIP(comm_ip) Then
                 Else
                     Console.Write(vbCrLf & "IP: " & comm_ip & " is not valid, please check IP settings" & vbCrLf)
                     Usage()
                 End If
-            ElseIf InStr(switch(i), "/m") = "1" Then
+            ElseIf InStr(switch(i), "/m") = 1 Then
                 ' /m takes no value, so any text after it is ignored.
                 mode_temp = "mode?"
-            ElseIf InStr(switch(i), "/p") = "1" Then
+            ElseIf InStr(switch(i), "/p") = 1 Then
                 comm_port = Trim(Mid(switch(i), 3))
                 If IsNumeric(comm_port) = False Then
                     Usage()
@@ -73,7 +73,7 @@ Module Module1
                     Console.Write(vbCrLf & "PORT: " & comm_port & " is not valid, please check PORT setting" & vbCrLf)
                     Usage()
                 End If
-            ElseIf InStr(switch(i), "/s") = "1" Then
+            ElseIf InStr(switch(i), "/s") = 1 Then
                 send = " " & Trim(Mid(switch(i), 3))
             End If
 
